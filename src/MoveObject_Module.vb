@@ -45,7 +45,7 @@ Module MoveObject_Module
 
     ''' <summary>
     ''' Steps newV by whole multiples of dist to the largest value not above oldV, so the result
-    ''' lies in [oldV - dist, oldV]. Example: newV 37, oldV 25, dist 10 goes 37, 27, 17 and returns
+    ''' lies in (oldV - dist, oldV]. Example: newV 37, oldV 25, dist 10 goes 37, 27, 17 and returns
     ''' 17. dist must be above zero or the loop never ends.
     ''' </summary>
     Private Function calNewValue(newV As Double, oldV As Double, dist As Double) As Double
@@ -53,7 +53,7 @@ Module MoveObject_Module
         If newV < oldV Then
             offset = -1
         End If
-        Do While System.Math.Abs(newV - oldV) > dist OrElse newV > oldV
+        Do While System.Math.Abs(newV - oldV) >= dist OrElse newV > oldV
             newV -= dist * offset
         Loop
 
