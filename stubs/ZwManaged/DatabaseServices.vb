@@ -46,8 +46,8 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
         ''' <summary>Gives the object a handle in db, where Database.GetObjectId finds it.</summary>
         Friend Function AddTo(db As Database) As ObjectId
             _Database = db
-            db.Objects.Add(db.Objects.Count + 1, Me)
-            _Handle = New Handle(db.Objects.Count)
+            _Handle = New Handle(db.Objects.Count + 1)
+            db.Objects.Add(_Handle.Value, Me)
             Return ObjectId
         End Function
     End Class
