@@ -125,7 +125,10 @@ Module ReadExistEnt_Module
         If acBlkTblRec.HasPreviewIcon = True Then
             getXrefBitMap = New BitmapImage
             Using ms As New MemoryStream
-                acBlkTblRec.PreviewIcon.Save(ms, Imaging.ImageFormat.Bmp)
+                ' Each read of PreviewIcon gives a new GDI bitmap, which is disposed once saved.
+                Using icon As Bitmap = acBlkTblRec.PreviewIcon
+                    icon.Save(ms, Imaging.ImageFormat.Bmp)
+                End Using
                 ' Rewind after Save, otherwise the decoder would start reading at the end of the
                 ' stream.
                 ms.Position = 0

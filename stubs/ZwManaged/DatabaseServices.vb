@@ -113,7 +113,16 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
         Public Property IsLayout As Boolean
         ''' <summary>The referenced drawing's file; empty for a block of this drawing.</summary>
         Public Property PathName As String = ""
+        Private icon As Bitmap
+        ''' <summary>Each read hands out a new copy of the preview, which the caller disposes.</summary>
         Public Property PreviewIcon As Bitmap
+            Get
+                Return If(icon Is Nothing, Nothing, New Bitmap(icon))
+            End Get
+            Set(value As Bitmap)
+                icon = value
+            End Set
+        End Property
 
         Public ReadOnly Property IsFromExternalReference As Boolean
             Get
@@ -122,7 +131,7 @@ Namespace ZwSoft.ZwCAD.DatabaseServices
         End Property
         Public ReadOnly Property HasPreviewIcon As Boolean
             Get
-                Return PreviewIcon IsNot Nothing
+                Return icon IsNot Nothing
             End Get
         End Property
 
