@@ -163,7 +163,7 @@ Module ReadExistEnt_Module
             Return path2
         End If
 
-        Dim ch As Char = path1(path1.Length - 1I)
+        Dim ch As Char = path1(path1.Length - 1)
         If ch = "\" Or ch = "/" Or ch = ":" Then
             Return path1 & path2
         End If
@@ -178,7 +178,7 @@ Module ReadExistEnt_Module
         If path.Length = 0 Then
             Return path
         End If
-        For num = path.Length - 1I To 0I Step -1I
+        For num = path.Length - 1 To 0 Step -1
             Dim ch As Char = path(num)
             If ch = "\" Or ch = "/" Or ch = ":" Then
                 path = path.Substring(num + 1, path.Length - num - 1)
